@@ -1,0 +1,40 @@
+Imports System.Web.Configuration
+Imports DotNetNuke.Security
+
+''' <summary>
+''' Encryption class to encrypt/decrypt strings.
+''' </summary>
+Public Class EncryptionHelper
+
+    ''' <summary>
+    ''' Encryption method
+    ''' </summary>
+    Public Shared Function EncryptString(ByVal str As String) As String
+
+        Dim _str As String = ""
+        Dim security As New PortalSecurity
+        ' The key is the machineKey DecryptionKey, so text decrypts only where that setting
+        ' matches; changing it leaves earlier encrypted text unreadable.
+        Dim providers = CType(WebConfigurationManager.GetSection("system.web/machineKey"), MachineKeySection)
+        _str = security.Encrypt(providers.DecryptionKey, str)
+
+        Return _str
+
+    End Function
+
+    ''' <summary>
+    ''' Decryption method
+    ''' </summary>
+    Public Shared Function DecryptString(ByVal str As String) As String
+
+        Dim _str As String = ""
+        Dim security As New PortalSecurity
+        ' This must read the same key that EncryptString used.
+        Dim providers = CType(WebConfigurationManager.GetSection("system.web/machineKey"), MachineKeySection)
+        _str = security.Decrypt(providers.DecryptionKey, str)
+
+        Return _str
+
+    End Function
+
+End Class

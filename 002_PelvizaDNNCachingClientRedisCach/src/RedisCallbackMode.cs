@@ -1,0 +1,8 @@
+namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
+{
+    public enum RedisCallbackMode
+    {
+        CustomChannel,
+        KeyspaceNotifications
+    }
+}
