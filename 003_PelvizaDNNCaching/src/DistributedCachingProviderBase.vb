@@ -349,10 +349,12 @@ Public Class DistributedCachingProviderBase
             AsyncLogger.Instance.AddException(ex)
             Return Nothing
         End Try
-        If objProvider.Disabled Then
-            Return Nothing
-        End If
         SyncLock _Providers
+            If objProvider.Disabled Then
+                ' Once it comes back, its regions and callbacks are set up again.
+                _Providers.Remove(objProvider)
+                Return Nothing
+            End If
             If Not _Providers.ContainsKey(objProvider) Then
                 _Providers(objProvider) = New HashSet(Of String)
             End If
@@ -404,10 +406,16 @@ Public Class DistributedCachingProviderBase
     ''' cache only.
     ''' </summary>
     Private Sub OnClusterItemRemoved(ByVal key As String, ByVal value As Object, ByVal reason As CacheItemRemovedReason)
+        Dim objJob As CacheJob
         If key.StartsWith(Settings.CloudSettings.DependencyKeysPrefix) Then
-            key = Settings.CloudSettings.GetJobFromDependency(key).Key
+            objJob = Settings.CloudSettings.GetJobFromDependency(key)
+        Else
+            objJob = Settings.CloudSettings.GetKeyJob(key)
         End If
-        HttpRuntime.Cache.Remove(key)
+        ' A cache-level subscription (AppFabric) hears every key: only synchronized ones go.
+        If objJob.ShouldSynchronize Then
+            HttpRuntime.Cache.Remove(objJob.Key)
+        End If
     End Sub
 
     Private Sub InsertLocal(ByVal objJob As CacheJob, ByVal key As String, ByVal value As Object, ByVal dependency As CacheDependency, ByVal absoluteExpiration As Date, ByVal slidingExpiration As TimeSpan, ByVal priority As CacheItemPriority, ByVal onRemoveCallback As CacheItemRemovedCallback)
@@ -457,8 +465,13 @@ Public Class DistributedCachingProviderBase
                 End If
             Case CacheDistributionType.NotDistributed
                 If objJob.ShouldSynchronize Then
+                    ' The marker goes to the dependency keys' region, which has to exist first.
+                    Me.EnsureRegion(objProvider, Settings.CloudSettings.GetDependencyJob(objJob))
                     objProvider.Put(Settings.CloudSettings.GetDependencyPutJob(objJob))
                 End If
+            Case CacheDistributionType.LOCALMASTER
+                ' Nothing is put, but the removal notifications are asked for in the region.
+                Me.EnsureRegion(objProvider, objJob)
         End Select
         Me.EnsureCallBack(objProvider, objJob)
     End Sub

@@ -1,3 +1,5 @@
+Imports System.Runtime.Serialization
+
 Namespace Global.Pelviza.Services
 
     ''' <summary>
@@ -7,7 +9,7 @@ Namespace Global.Pelviza.Services
     <Serializable()> _
     Public Class WrappedCacheObject
 
-        Private _Value As Object
+        Private _Value As ValueHolder
         Private _AbsoluteExpiration As Date = Date.MaxValue
         Private _SlidingExpriration As TimeSpan = TimeSpan.Zero
 
@@ -19,17 +21,18 @@ Namespace Global.Pelviza.Services
         End Sub
 
         Public Sub New(ByVal value As Object, ByVal absoluteExpiration As Date, ByVal slidingExpiration As TimeSpan)
-            _Value = value
+            Me.Value = value
             _AbsoluteExpiration = absoluteExpiration
             _SlidingExpriration = slidingExpiration
         End Sub
 
         Public Property Value() As Object
             Get
-                Return _Value
+                If _Value Is Nothing Then Return Nothing
+                Return _Value.Value
             End Get
             Set(ByVal value As Object)
-                _Value = value
+                _Value = New ValueHolder(value)
             End Set
         End Property
 
@@ -50,6 +53,30 @@ Namespace Global.Pelviza.Services
                 _SlidingExpriration = value
             End Set
         End Property
+
+        ''' <summary>
+        ''' Carries the value through its own serialization data: Mono's NetDataContractSerializer
+        ''' cannot read back a [Serializable] class's field declared As Object.
+        ''' </summary>
+        <Serializable()> _
+        Private NotInheritable Class ValueHolder
+            Implements ISerializable
+
+            Public ReadOnly Value As Object
+
+            Public Sub New(ByVal value As Object)
+                Me.Value = value
+            End Sub
+
+            Private Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+                Me.Value = info.GetValue("Value", GetType(Object))
+            End Sub
+
+            Public Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializable.GetObjectData
+                info.AddValue("Value", Me.Value, GetType(Object))
+            End Sub
+
+        End Class
 
     End Class
 
