@@ -12,23 +12,7 @@ Namespace Client.Velocity
 
         Public Sub New(ByVal errLabel As String, ByVal innerException As DataCacheException, ByVal key As String, ByVal region As String)
             MyBase.New(String.Format("{0} (key ""{1}"", region ""{2}"")", errLabel, key, region), innerException)
-            _Key = key
-            _Region = region
         End Sub
-
-        Private _Key As String
-        Public ReadOnly Property Key() As String
-            Get
-                Return _Key
-            End Get
-        End Property
-
-        Private _Region As String
-        Public ReadOnly Property Region() As String
-            Get
-                Return _Region
-            End Get
-        End Property
 
     End Class
 

@@ -8,59 +8,12 @@ Namespace Client.Velocity
 
     ''' <summary>
     ''' Settings read by the AppFabric provider when it builds its factory configuration and cache; edits
-    ''' apply once the provider is stopped and its cache rebuilt.
+    ''' apply once the provider is stopped and its cache rebuilt. The cache name, lock time-out and
+    ''' region creation are those of Velocity, which AppFabric follows.
     ''' </summary>
     <Serializable()> _
     Public Class AppFabricClusterSettings
-        Inherits CachingClusterSettings
-
-        ''' <summary>
-        ''' The named cache; empty selects the default cache.
-        ''' </summary>
-        Private _CacheName As String = ""
-
-        <Category("AppFabricSettings")> _
-        Public Property CacheName() As String
-            Get
-                Return _CacheName
-            End Get
-            Set(ByVal value As String)
-                _CacheName = value
-            End Set
-        End Property
-
-        ''' <summary>
-        ''' How long GetAndLock holds an item in the pessimistic modes; 30 seconds by default.
-        ''' </summary>
-        Private _PessimisticLockTimeout As New STimeSpan(TimeSpan.FromSeconds(30))
-
-        <Category("AppFabricSettings")> _
-        <Editor(GetType(PropertyEditorEditControl), GetType(EditControl))> _
-        <LabelMode(LabelMode.Top)> _
-        Public Property PessimisticLockTimeout() As STimeSpan
-            Get
-                Return _PessimisticLockTimeout
-            End Get
-            Set(ByVal value As STimeSpan)
-                _PessimisticLockTimeout = value
-            End Set
-        End Property
-
-        ''' <summary>
-        ''' When a call fails because its region does not exist, the provider creates the region for the
-        ''' calls that follow.
-        ''' </summary>
-        Private _AutoCreateRegions As Boolean = True
-
-        <Category("AppFabricSettings")> _
-        Public Property AutoCreateRegions() As Boolean
-            Get
-                Return _AutoCreateRegions
-            End Get
-            Set(ByVal value As Boolean)
-                _AutoCreateRegions = value
-            End Set
-        End Property
+        Inherits VelocityClusterSettings
 
         ''' <summary>
         ''' Time allowed to open the channel to a cache host; 15 seconds by default.
