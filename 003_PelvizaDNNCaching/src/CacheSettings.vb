@@ -64,9 +64,7 @@ Public Class WrappedDistributedCacheObject
     End Sub
 
     Public Sub New(ByVal value As Object, ByVal absoluteExpiration As Date, ByVal slidingExpiration As TimeSpan)
-        Me.Value = value
-        Me.AbsoluteExpiration = absoluteExpiration
-        Me.SlidingExpriration = slidingExpiration
+        MyBase.New(value, absoluteExpiration, slidingExpiration)
     End Sub
 
 End Class

@@ -181,7 +181,10 @@ Public Class DistributedCachingProviderBase
             If objJob.Strategy.BatchMode = BatchMode.Bundle Then
                 Dim bundle As Dictionary(Of String, WrappedCacheObject) = Me.GetBundle(objProvider, objJob)
                 For Each objPair As KeyValuePair(Of String, WrappedCacheObject) In bundle
-                    Me.InsertFromCluster(objProvider, Settings.CloudSettings.GetKeyJob(objPair.Key), objPair.Key, objPair.Value)
+                    ' The key's own item is inserted once, below.
+                    If objPair.Key <> key Then
+                        Me.InsertFromCluster(objProvider, Settings.CloudSettings.GetKeyJob(objPair.Key), objPair.Key, objPair.Value)
+                    End If
                 Next
                 bundle.TryGetValue(key, wrapped)
             Else
@@ -244,7 +247,7 @@ Public Class DistributedCachingProviderBase
         Dim objJob As CacheJob = Settings.CloudSettings.GetKeyJob(key)
         Me.InsertLocal(objJob, key, value, dependency, absoluteExpiration, slidingExpiration, priority, onRemoveCallback)
         If persistAppRestart Then
-            Directory.CreateDirectory(IO.Path.GetDirectoryName(GetPersistentPath(key)))
+            Directory.CreateDirectory(PersistentFolderPath)
             Using stream As New FileStream(GetPersistentPath(key), FileMode.Create, FileAccess.Write)
                 Dim serializer As New XmlSerializer(value.GetType())
                 serializer.Serialize(stream, value)
@@ -265,10 +268,9 @@ Public Class DistributedCachingProviderBase
     ''' Deletes the store's files whose items are no longer cached.
     ''' </summary>
     Public Function PurgeCache() As String
-        Dim folder As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, PersistentFolder)
         Dim count As Integer
-        If Directory.Exists(folder) Then
-            For Each path As String In Directory.GetFiles(folder, "*.xml")
+        If Directory.Exists(PersistentFolderPath) Then
+            For Each path As String In Directory.GetFiles(PersistentFolderPath, "*.xml")
                 If HttpRuntime.Cache.Get(Uri.UnescapeDataString(IO.Path.GetFileNameWithoutExtension(path))) Is Nothing Then
                     File.Delete(path)
                     count += 1
@@ -317,8 +319,17 @@ Public Class DistributedCachingProviderBase
 
 #Region "Private Methods"
 
+    ''' <summary>
+    ''' The file store of persistent items, in the application's folder.
+    ''' </summary>
+    Private Shared ReadOnly Property PersistentFolderPath As String
+        Get
+            Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, PersistentFolder)
+        End Get
+    End Property
+
     Private Shared Function GetPersistentPath(ByVal key As String) As String
-        Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, PersistentFolder, Uri.EscapeDataString(key) & ".xml")
+        Return IO.Path.Combine(PersistentFolderPath, Uri.EscapeDataString(key) & ".xml")
     End Function
 
     Private Shared Function GetDistributionType(ByVal objJob As CacheJob) As CacheDistributionType
@@ -536,9 +547,7 @@ Public Class DistributedCachingProviderBase
         End SyncLock
         Dim objProvider As CachingClientProvider = GetProvider(objJob)
         If objProvider IsNot Nothing Then
-            Dim wrapped As New WrappedCacheObject()
-            wrapped.AbsoluteExpiration = Cache.NoAbsoluteExpiration
-            wrapped.SlidingExpriration = slidingExpiration
+            Dim wrapped As New WrappedCacheObject(Nothing, Cache.NoAbsoluteExpiration, slidingExpiration)
             Try
                 objProvider.ResetTimeOut(Settings.CloudSettings.GetPutJob(objJob, wrapped))
             Catch ex As Exception
