@@ -7,6 +7,7 @@ using StackExchange.Redis;
 
 namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
 {
+    [Serializable]
     public class RedisClusterSettings : CachingClusterSettings
     {
         public RedisClusterSettings()

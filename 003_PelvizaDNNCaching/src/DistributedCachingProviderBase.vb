@@ -31,6 +31,13 @@ Public Class DistributedCachingProviderBase
     ''' </summary>
     Private Shared _SlidingItems As New Dictionary(Of String, TimeSpan)
 
+    ''' <summary>
+    ''' The DNN key of each key the engine formatted, under its formatted form and under its own
+    ''' (Velocity stores, and Redis's custom channel publishes, the unformatted key), so that a key
+    ''' coming back from a cluster is taken back to the DNN key.
+    ''' </summary>
+    Private Shared _SourceKeys As New Dictionary(Of String, String)
+
     Private Const PersistentFolder As String = "PersistentCache"
 
     Public Shared Function Instance() As DistributedCachingProviderBase
@@ -66,6 +73,9 @@ Public Class DistributedCachingProviderBase
             End SyncLock
             SyncLock _SlidingItems
                 _SlidingItems.Clear()
+            End SyncLock
+            SyncLock _SourceKeys
+                _SourceKeys.Clear()
             End SyncLock
             _Settings = Nothing
         End SyncLock
@@ -178,6 +188,7 @@ Public Class DistributedCachingProviderBase
         End If
         Dim wrapped As WrappedCacheObject = Nothing
         Try
+            KeepSourceKey(objJob)
             If objJob.Strategy.BatchMode = BatchMode.Bundle Then
                 Dim bundle As Dictionary(Of String, WrappedCacheObject) = Me.GetBundle(objProvider, objJob)
                 For Each objPair As KeyValuePair(Of String, WrappedCacheObject) In bundle
@@ -190,14 +201,15 @@ Public Class DistributedCachingProviderBase
             Else
                 If objJob.Strategy.GetTags <> "" Then
                     For Each objPair As KeyValuePair(Of String, WrappedCacheObject) In objProvider.MultipleGet(objJob)
-                        If objPair.Key = objJob.FormattedKey OrElse objPair.Key = key Then
+                        Dim partnerKey As String = GetSourceKey(objPair.Key)
+                        If partnerKey = key Then
                             wrapped = objPair.Value
-                        Else
-                            Me.InsertFromCluster(objProvider, Settings.CloudSettings.GetKeyJob(objPair.Key), objPair.Key, objPair.Value)
+                        ElseIf partnerKey IsNot Nothing Then
+                            Me.InsertFromCluster(objProvider, Settings.CloudSettings.GetKeyJob(partnerKey), partnerKey, objPair.Value)
                         End If
                     Next
                 End If
-                If wrapped Is Nothing Then
+                If wrapped Is Nothing AndAlso Not objProvider.Disabled Then
                     wrapped = objProvider.Get(objJob)
                 End If
             End If
@@ -295,7 +307,7 @@ Public Class DistributedCachingProviderBase
                 Select Case GetDistributionType(objJob)
                     Case CacheDistributionType.Serialized, CacheDistributionType.LOCALMASTER
                         objProvider.Remove(objJob)
-                        If objJob.Strategy.BatchMode = BatchMode.Bundle Then
+                        If objJob.Strategy.BatchMode = BatchMode.Bundle AndAlso Not objProvider.Disabled Then
                             Me.UpdateBundle(objProvider, objJob, key, Nothing)
                         End If
                     Case CacheDistributionType.NotDistributed
@@ -373,12 +385,33 @@ Public Class DistributedCachingProviderBase
         Return objProvider
     End Function
 
+    Private Shared Sub KeepSourceKey(ByVal objJob As CacheJob)
+        SyncLock _SourceKeys
+            _SourceKeys(objJob.FormattedKey) = objJob.Key
+            _SourceKeys(objJob.Key) = objJob.Key
+        End SyncLock
+    End Sub
+
     ''' <summary>
-    ''' Runs the action once per provider and entry, such as a region or a notified key.
+    ''' The DNN key that a key from a cluster stands for. A key the engine never formatted stands
+    ''' for itself only where its strategy leaves it unchanged; else it is Nothing.
+    ''' </summary>
+    Private Shared Function GetSourceKey(ByVal clusterKey As String) As String
+        SyncLock _SourceKeys
+            If _SourceKeys.ContainsKey(clusterKey) Then
+                Return _SourceKeys(clusterKey)
+            End If
+        End SyncLock
+        Return If(Settings.CloudSettings.GetKeyJob(clusterKey).FormattedKey = clusterKey, clusterKey, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' Runs the action once per provider and entry, such as a region or a notified key, while
+    ''' the provider is not disabled.
     ''' </summary>
     Private Shared Sub Once(ByVal objProvider As CachingClientProvider, ByVal entry As String, ByVal action As Func(Of Boolean))
         SyncLock _Providers
-            If _Providers(objProvider).Contains(entry) Then
+            If objProvider.Disabled OrElse _Providers(objProvider).Contains(entry) Then
                 Return
             End If
         End SyncLock
@@ -408,6 +441,7 @@ Public Class DistributedCachingProviderBase
                 objJob = Settings.CloudSettings.GetDependencyJob(objJob)
             End If
             Dim notifiedJob As CacheJob = objJob
+            KeepSourceKey(notifiedJob)
             Once(objProvider, objJob.Key, Function() objProvider.AddCallBack(notifiedJob, AddressOf Me.OnClusterItemRemoved))
         End If
     End Sub
@@ -417,6 +451,10 @@ Public Class DistributedCachingProviderBase
     ''' cache only.
     ''' </summary>
     Private Sub OnClusterItemRemoved(ByVal key As String, ByVal value As Object, ByVal reason As CacheItemRemovedReason)
+        key = GetSourceKey(key)
+        If key Is Nothing Then
+            Return
+        End If
         Dim objJob As CacheJob
         If key.StartsWith(Settings.CloudSettings.DependencyKeysPrefix) Then
             objJob = Settings.CloudSettings.GetJobFromDependency(key)
@@ -456,6 +494,7 @@ Public Class DistributedCachingProviderBase
     End Sub
 
     Private Sub Distribute(ByVal objProvider As CachingClientProvider, ByVal objJob As CacheJob, ByVal key As String, ByVal value As Object, ByVal absoluteExpiration As Date, ByVal slidingExpiration As TimeSpan)
+        KeepSourceKey(objJob)
         Select Case GetDistributionType(objJob)
             Case CacheDistributionType.Serialized
                 Me.EnsureRegion(objProvider, objJob)
@@ -509,7 +548,9 @@ Public Class DistributedCachingProviderBase
         If wrapped Is Nothing Then
             Return New Dictionary(Of String, WrappedCacheObject)
         End If
-        Return DirectCast(wrapped.Value, Dictionary(Of String, WrappedCacheObject))
+        ' An entry whose absolute expiration has passed is left out.
+        Return DirectCast(wrapped.Value, Dictionary(Of String, WrappedCacheObject)).Where(Function(objPair) objPair.Value.AbsoluteExpiration > Date.Now) _
+            .ToDictionary(Function(objPair) objPair.Key, Function(objPair) objPair.Value)
     End Function
 
     ''' <summary>
@@ -517,6 +558,10 @@ Public Class DistributedCachingProviderBase
     ''' </summary>
     Private Sub UpdateBundle(ByVal objProvider As CachingClientProvider, ByVal objJob As CacheJob, ByVal key As String, ByVal wrapped As WrappedCacheObject)
         Dim bundle As Dictionary(Of String, WrappedCacheObject) = Me.GetBundle(objProvider, objJob)
+        If objProvider.Disabled Then
+            ' A bundle that could not be read is not written over.
+            Return
+        End If
         If wrapped Is Nothing Then
             bundle.Remove(key)
         Else

@@ -138,9 +138,11 @@ public class RedisProviderTests
     [Fact]
     public void KeyspaceNotifications_RemoveTheLocalCopy()
     {
-        Configure(p => p.SupportsNotifications = true, c => c.CallbackMode = RedisCallbackMode.KeyspaceNotifications);
+        // The event carries the formatted key.
+        Configure(p => p.SupportsNotifications = true, c => c.CallbackMode = RedisCallbackMode.KeyspaceNotifications,
+            s => s.IndividualStrategies.Add("ks", new CacheStrategy { KeyProcessing = CachingKeyProcessing.Format, KeyFormat = "site7_{0}" }));
         Engine.Insert("ks", "v", false);
-        Db.KeyDelete("ks");
+        Db.KeyDelete("site7_ks");
         Assert.True(Until(() => !Local("ks")));
     }
 
@@ -189,10 +191,18 @@ public class RedisProviderTests
     {
         var listener = new TcpListener(IPAddress.Loopback, 0);
         listener.Start();
-        int closedPort = ((IPEndPoint)listener.LocalEndpoint).Port;
+        int freePort = ((IPEndPoint)listener.LocalEndpoint).Port;
         listener.Stop();
-        var c = Configure(cluster: c => { c.AbortOnConnectFail = true; c.SyncTimeout = 500; c.RecoverDuration = new STimeSpan(TimeSpan.FromSeconds(1)); }, port: closedPort);
+        // A server that stops after the first insert; the next insert's call ends, still disabled, in about the SyncTimeout.
+        var server = Process.Start("redis-server", $"--bind 127.0.0.1 --port {freePort} --save \"\"");
+        Assert.True(Until(() => new TcpClient().ConnectAsync("127.0.0.1", freePort).ContinueWith(t => !t.IsFaulted).Result));
+        var c = Configure(p => p.SupportsNotifications = true, c => { c.SyncTimeout = 500; c.RecoverDuration = new STimeSpan(TimeSpan.FromSeconds(1)); }, port: freePort);
+        Engine.Insert("f0", "v0", false);
+        server.Kill();
+        server.WaitForExit();
+        var watch = Stopwatch.StartNew();
         Engine.Insert("f1", "v1", false);
+        Assert.InRange(watch.Elapsed.TotalSeconds, 0, 0.9);
         Assert.True(c.ClientProvider.Disabled);
         Engine.Insert("f2", "v2", false);
         Assert.Equal("v2", Engine.GetItem("f2"));

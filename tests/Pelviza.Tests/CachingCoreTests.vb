@@ -111,7 +111,7 @@ Public Class CachingCoreTests
     <Fact>
     Public Sub Settings_SaveThenLoad_KeepEachProvidersTypes()
         For Each fast In {False, True}
-            Dim m = Mem(), v = Vel(), f = Fab(), s = Make(m, v, f), g As New CacheGroupInfo With {.Name = "g", .ClusterName = "V", .RegionName = "R"}
+            Dim m = Mem(), v = Vel(), f = Fab(), s = Make(m, v, f, New RedisCachingProvider.RedisClusterSettings With {.ClusterName = "R"}), g As New CacheGroupInfo With {.Name = "g", .ClusterName = "V", .RegionName = "R"}
             m.NodeLocator = NodeLocator.SingleNode
             m.KeyTransformer = KeyTransformer.Sha1
             m.RecoverDuration = New STimeSpan(TimeSpan.FromSeconds(3))
@@ -128,6 +128,8 @@ Public Class CachingCoreTests
             s.CloudSettings.StringStartupKeys = "x,,y"
             Apply(s)
             Assert.Equal(fast, File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, s.GetModuleName() & ".bin")))
+            ' Then the snapshot alone is read.
+            If fast Then File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, s.GetModuleName() & ".config"))
             Dim l = DistributedCachingProviderBase.Settings, clusters = l.ClientSettings.Clusters
             Assert.NotSame(s, l)
             Assert.True(l.EffectiveEnabledDistributedCache And l.LocalCacheSettings.EnableGlobalDependency)
@@ -143,6 +145,7 @@ Public Class CachingCoreTests
             Dim lf = Assert.IsType(Of AppFabricClusterSettings)(clusters(2))
             Assert.False(lf.AutoCreateRegions)
             Assert.Equal(f.SecurityProperties.SecurityMode, lf.SecurityProperties.SecurityMode)
+            Assert.IsType(Of RedisCachingProvider.RedisClusterSettings)(clusters(3))
             Dim lg = Assert.Single(l.CloudSettings.GroupStrategies)
             Assert.Equal({"g", "V", "R", "a,,b", "^Tab_\d+"}, {lg.Name, lg.ClusterName, lg.RegionName, lg.StringKeys, lg.VariableKeys(0).Pattern})
             Assert.Equal(TimeOutMode.Constant, l.CloudSettings.IndividualStrategies("one").TimeOutMode)

@@ -70,17 +70,19 @@ Public Class DistributionTests
         For Each c As CachingClusterSettings In {Vel(), Fab()}
             Dim s = Make(c), k = Key(), kR = Strategy(s, Key(), New CacheStrategy With {.RegionName = "R"}),
                 kN = Strategy(s, Key(), New CacheStrategy With {.DistributionType = CacheDistributionType.NotDistributed}),
-                kU = Strategy(s, Key(), New CacheStrategy With {.DisableSynchronization = True})
+                kU = Strategy(s, Key(), New CacheStrategy With {.DisableSynchronization = True}),
+                kF = Strategy(s, Key(), New CacheStrategy With {.KeyProcessing = CachingKeyProcessing.Format, .KeyFormat = "site7_{0}"})
             Apply(s)
-            For Each x In {k, kR, kN, kU}
+            For Each x In {k, kR, kN, kU, kF}
                 Dnn.Insert(x, "v", False)
             Next
             Dim depJob = Cloud.GetDependencyJob(Cloud.GetKeyJob(kN))
             Assert.Equal({Nothing, True}, {Seen(c, Raw(kN)), Seen(c, depJob)})
-            For Each job In {Raw(k), Raw(kR, "R"), depJob, Raw(kU)}
+            ' The formatted key's own strategy: AppFabric notifies with "site7_" & kF.
+            For Each job In {Raw(k), Raw(kR, "R"), depJob, Raw(kU), Cloud.GetKeyJob(kF)}
                 c.ClientProvider.Remove(job)
             Next
-            Assert.Equal({Nothing, Nothing, Nothing, "v"}, {HttpRuntime.Cache(k), HttpRuntime.Cache(kR), HttpRuntime.Cache(kN), HttpRuntime.Cache(kU)})
+            Assert.Equal({Nothing, Nothing, Nothing, "v", Nothing}, {HttpRuntime.Cache(k), HttpRuntime.Cache(kR), HttpRuntime.Cache(kN), HttpRuntime.Cache(kU), HttpRuntime.Cache(kF)})
             Dnn.Insert(kN, "w", False)
             Dnn.Remove(kN)
             Assert.Null(Seen(c, depJob))
@@ -91,7 +93,7 @@ Public Class DistributionTests
     <Fact>
     Public Sub Tags_RecordedAndFetchedTogether()
         For Each c As CachingClusterSettings In {Mem(), Vel(), Fab()}
-            Dim s = Make(c), g As New CacheGroupInfo With {.Name = "g", .PutTags = "T1,T2", .GetTags = "t1"}, k1 = Key(), k2 = Key()
+            Dim s = Make(c), g As New CacheGroupInfo With {.Name = "g", .PutTags = "T1,T2", .GetTags = "t1", .KeyProcessing = CachingKeyProcessing.Format, .KeyFormat = "{0}-F"}, k1 = Key(), k2 = Key()
             g.Keys.AddRange({k1, k2})
             s.CloudSettings.GroupStrategies.Add(g)
             s.CloudSettings.TagsCatalogKey = Key()
@@ -101,7 +103,7 @@ Public Class DistributionTests
             CacheHelper.ClearCache()
             Dim catalog = TryCast(Dnn.GetItem(Cloud.TagsCatalogKey), SerializableDictionary(Of String, List(Of String)))
             If TypeOf c Is MemcachedClusterSettings Then
-                Assert.Equal({k1, k2}, catalog("t1"))
+                Assert.Equal({k1 & "-F", k2 & "-F"}, catalog("t1"))
             Else
                 Assert.Null(catalog)
             End If
@@ -114,17 +116,20 @@ Public Class DistributionTests
     <Fact>
     Public Sub Bundle_AMissReadsTheWholeBundle()
         For Each c As CachingClusterSettings In {Mem(), Vel()}
-            Dim s = Make(c), g As New CacheGroupInfo With {.Name = "g", .BatchMode = BatchMode.Bundle, .GetTags = Key()}, k1 = Key(), k2 = Key()
-            g.Keys.AddRange({k1, k2})
+            Dim s = Make(c), g As New CacheGroupInfo With {.Name = "g", .BatchMode = BatchMode.Bundle, .GetTags = Key()}, k1 = Key(), k2 = Key(), kX = Key()
+            g.Keys.AddRange({k1, k2, kX})
             s.CloudSettings.GroupStrategies.Add(g)
             Apply(s)
             Dnn.Insert(k1, "a", False)
             Dnn.Insert(k2, "b", False)
+            Dnn.Insert(kX, "x", Nothing, Date.Now.AddSeconds(1), Cache.NoSlidingExpiration, False)
             Dim bundleJob = Cloud.GetBundleJob(Cloud.GetKeyJob(k1))
-            Assert.Equal({k1, k2}, DirectCast(Seen(c, bundleJob), Dictionary(Of String, WrappedCacheObject)).Keys)
+            Assert.Equal({k1, k2, kX}, DirectCast(Seen(c, bundleJob), Dictionary(Of String, WrappedCacheObject)).Keys)
+            Thread.Sleep(1100)
             CacheHelper.ClearCache()
             Assert.Equal("a", Dnn.GetItem(k1))
-            Assert.Equal("b", HttpRuntime.Cache(k2))
+            Assert.Equal({"b", Nothing}, {HttpRuntime.Cache(k2), HttpRuntime.Cache(kX)})
+            Assert.Null(Dnn.GetItem(kX))
             Dnn.Remove(k1)
             Assert.Equal({k2}, DirectCast(Seen(c, bundleJob), Dictionary(Of String, WrappedCacheObject)).Keys)
         Next
