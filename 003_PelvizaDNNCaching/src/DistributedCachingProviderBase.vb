@@ -441,8 +441,10 @@ Public Class DistributedCachingProviderBase
                 objJob = Settings.CloudSettings.GetDependencyJob(objJob)
             End If
             Dim notifiedJob As CacheJob = objJob
-            KeepSourceKey(notifiedJob)
-            Once(objProvider, objJob.Key, Function() objProvider.AddCallBack(notifiedJob, AddressOf Me.OnClusterItemRemoved))
+            Once(objProvider, objJob.Key, Function()
+                                              KeepSourceKey(notifiedJob)
+                                              Return objProvider.AddCallBack(notifiedJob, AddressOf Me.OnClusterItemRemoved)
+                                          End Function)
         End If
     End Sub
 
