@@ -18,6 +18,7 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
         private ConfigurationOptions _Configuration;
         private ConnectionMultiplexer _Redis;
         private Redlock.CSharp.Redlock _Redlock;
+        private readonly object _RedisLock = new object();
 
 
         private RedisCallBackAdapter _CallbackAdapter;
@@ -92,6 +93,7 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
         {
             get
             {
+                lock (_RedisLock)
                 if (_Redis == null)
                 {
                     if (ClusterSettings.Hosts.Count > 0)
@@ -395,7 +397,7 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
             foreach (EndPoint endPoint in endPoints)
             {
                 IServer server = Redis.GetServer(endPoint);
-                server.FlushAllDatabases(CommandFlags.None);
+                server.FlushDatabase(SpecificClusterSettings.DbNumber, CommandFlags.None);
             }
 
         }

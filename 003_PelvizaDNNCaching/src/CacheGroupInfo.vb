@@ -184,9 +184,9 @@ Public Structure CacheJob
 
     Public Sub New(ByVal key As String, ByVal job As CacheJob)
         ' Strategy type and strategy come from the given job, and the flags are read again
-        ' from the current settings.
+        ' from the current settings. Its formatted key is kept only for the same key.
         Me.New(job.StrategyType, job.Strategy, key)
-        _FormattedKey = job._FormattedKey
+        If key = job.Key Then _FormattedKey = job._FormattedKey
     End Sub
 
     ''' <summary>

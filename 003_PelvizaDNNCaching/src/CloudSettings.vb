@@ -677,11 +677,10 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
 
 
     ''' <summary>
-    ''' Flattens the jobs into a key-to-job map. Default and Key jobs are inserted with Add, so
-    ''' a repeated key throws ArgumentException. Group keys use the indexer, so they overwrite
-    ''' system entries and earlier groups. Individual strategies come after groups, so an
-    ''' individual key that is also a group key throws. Jobs of any other StrategyType are left
-    ''' out.
+    ''' Flattens the jobs into a key-to-job map. Every job goes in through the indexer, so a
+    ''' later job with the same key wins: groups overwrite system entries and earlier groups, and
+    ''' individual strategies, which come after groups, overwrite group keys. Jobs of any other
+    ''' StrategyType are left out.
     ''' </summary>
     Public Function GetAllJobs(ByVal keyLessGroupJobs As Boolean) As Dictionary(Of String, CacheJob)
         Dim colResults As List(Of CacheJob) = Me.GetDefaultJobs
@@ -693,7 +692,7 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
         For Each objJob As CacheJob In colResults
             Select Case objJob.StrategyType
                 Case StrategyType.Default, StrategyType.Key
-                    result.Add(objJob.Key, objJob)
+                    result(objJob.Key) = objJob
                 Case StrategyType.Group
                     For Each groupKey As String In DirectCast(objJob.Strategy, CacheGroupInfo).Keys
                         ' When True, every key of a group maps to the one shared group job.
@@ -732,7 +731,11 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
     ''' </summary>
     Public Function GetKeyJob(ByVal key As String) As CacheJob
         Dim result As CacheJob = Nothing
-        If Not TempKeyJobs.TryGetValue(key, result) Then
+        Dim found As Boolean
+        SyncLock TempKeyJobs
+            found = _TempKeyJobs.TryGetValue(key, result)
+        End SyncLock
+        If Not found Then
             Dim match As Boolean
             ' The key named by glbVarRegexCacheKey never goes through pattern search. Unless
             ' it is configured explicitly, it always falls through to the default strategy.
@@ -767,8 +770,7 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
 
             End If
             ' The field is already non-null here because reading TempKeyJobs at the start of
-            ' this method created it. Only the write is inside the lock; the TryGetValue above
-            ' runs without it.
+            ' this method created it. The write takes the same lock as the TryGetValue above.
             SyncLock _TempKeyJobs
                 _TempKeyJobs(key) = result
             End SyncLock
@@ -837,11 +839,12 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
     Private ReadOnly Property VariablePatterns As RadixTree(Of Char, String, IList(Of VariableStrategy(Of CacheJob)))
         Get
             If _VariablePatterns Is Nothing Then
-                _VariablePatterns = New RadixTree(Of Char, String, IList(Of VariableStrategy(Of CacheJob)))(7)
+                Dim patterns As New RadixTree(Of Char, String, IList(Of VariableStrategy(Of CacheJob)))(7)
                 ' The patterns come from the settings held by DistributedCachingProviderBase,
                 ' not from Me. GetGroupJobs ignores DisableGroupStrategies, so variable
                 ' patterns still apply when group strategies are disabled. The tree is built
-                ' only while the field is Nothing, and this property never rebuilds it.
+                ' only while the field is Nothing, and this property never rebuilds it. It is
+                ' filled before it is set, so no thread searches a partial tree.
                 For Each objJob As CacheJob In DistributedCachingProviderBase.Settings.CloudSettings.GetGroupJobs()
                     For Each objMapping As RegexMapping In DirectCast(objJob.Strategy, CacheGroupInfo).VariableKeys
                         ' If building a VariableStrategy throws, the mapping is logged and
@@ -854,10 +857,10 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
                             ' All strategies sharing the same prefix live in one list under
                             ' that prefix. The list is created on first use and then appended
                             ' to.
-                            Dim prefixStrategies As IList(Of VariableStrategy(Of CacheJob)) = _VariablePatterns.Find(prefix)
+                            Dim prefixStrategies As IList(Of VariableStrategy(Of CacheJob)) = patterns.Find(prefix)
                             If prefixStrategies Is Nothing Then
                                 prefixStrategies = New List(Of VariableStrategy(Of CacheJob))
-                                _VariablePatterns.[Set](prefix, prefixStrategies)
+                                patterns.[Set](prefix, prefixStrategies)
                             End If
                             prefixStrategies.Add(objVarStrategy)
                         Catch ex As Exception
@@ -865,6 +868,7 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
                         End Try
                     Next
                 Next
+                _VariablePatterns = patterns
             End If
             Return _VariablePatterns
         End Get

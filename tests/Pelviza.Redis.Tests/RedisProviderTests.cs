@@ -157,12 +157,15 @@ public class RedisProviderTests
     }
 
     [Fact]
-    public void ClearAndDeleteRegion_FlushTheCluster()
+    public void ClearAndDeleteRegion_FlushTheClustersDatabase()
     {
         Configure(p => p.SupportsRegions = true, c => c.AllowAdmin = true);
         Engine.Insert("x1", "v", false);
+        Mux.GetDatabase(1).StringSet("x-db1", "kept");
         DistributedCachingProviderBase.ClearRegion("x");
         Assert.False(Db.KeyExists("x1"));
+        // Only the configured database is flushed.
+        Assert.True(Mux.GetDatabase(1).KeyExists("x-db1"));
         Engine.Insert("x2", "v", false);
         var pe = new PelvizaPropertyEditorControl();
         var cloud = DistributedCachingProviderBase.Settings.CloudSettings;

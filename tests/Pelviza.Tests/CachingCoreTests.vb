@@ -192,7 +192,7 @@ Public Class CachingCoreTests
         For Each variable In {True, False}
             Dim s = Make(), one As New CacheStrategy, g1 As New CacheGroupInfo With {.Name = "g1"}, g2 As New CacheGroupInfo With {.Name = "g2"},
                 off As New CacheGroupInfo With {.Name = "off", .Enabled = False}
-            g1.Keys.Add("grp")
+            g1.Keys.AddRange({"grp", "one"})
             g1.VariableKeys.Add(New RegexMapping("^Tab_\d+$"))
             g2.VariableKeys.AddRange({New RegexMapping("^Tab_"), New RegexMapping("^Mod")})
             off.VariableKeys.Add(New RegexMapping("^Tab"))
@@ -221,6 +221,9 @@ Public Class CachingCoreTests
         Assert.Equal("p_ k ", New CacheStrategy With {.KeyProcessing = CachingKeyProcessing.Format, .KeyFormat = "p_{0}"}.FormatKey(" k "))
         Assert.Equal(" k ", New CacheStrategy With {.KeyProcessing = CachingKeyProcessing.Format}.FormatKey(" k "))
         Assert.Equal("k", New CacheStrategy With {.KeyProcessing = CachingKeyProcessing.Filter, .KeyFilter = filter}.FormatKey(" k "))
+        ' A job built from another under a new key formats its own key.
+        Dim formatted As New CacheJob(StrategyType.Key, New CacheStrategy With {.KeyProcessing = CachingKeyProcessing.Format, .KeyFormat = "p_{0}"}, "a")
+        Assert.Equal({"p_a", "p_b"}, {formatted.FormattedKey, New CacheJob("b", formatted).FormattedKey})
         ' The formatted key is the one the cluster stores.
         Dim f = Fab(), s = Make(f), k As String = Key()
         s.CloudSettings.IndividualStrategies(k) = New CacheStrategy With {.KeyProcessing = CachingKeyProcessing.Format, .KeyFormat = "p_{0}"}

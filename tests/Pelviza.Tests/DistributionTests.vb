@@ -272,6 +272,8 @@ Public Class DistributionTests
                 Dim s = Make(c), k = Strategy(s, Key(), New CacheStrategy With {.ConcurrencyMode = mode})
                 Apply(s)
                 Dnn.Insert(k, "v1", False)
+                ' Again with no Get first: the item is left unlocked.
+                Dnn.Insert(k, "v1", False)
                 Assert.Equal("v1", Seen(c, Raw(k)))
                 CacheHelper.ClearCache()
                 Assert.Equal("v1", Dnn.GetItem(k))

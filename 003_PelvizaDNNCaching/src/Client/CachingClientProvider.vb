@@ -34,15 +34,15 @@ Namespace Client
         Private _ClusterSettings As CachingClusterSettings
 
         ''' <summary>
-        ''' Version object per cache key. Writes and removals lock the dictionary itself.
+        ''' Version object per cache key. Reads, writes and removals lock the dictionary itself.
         ''' </summary>
         Private _ItemVersions As New Dictionary(Of String, Object)
 
 #Region "Tags manipulation"
 
         ''' <summary>
-        ''' One instance shared by every provider, returned only while a catalogue fetch is in
-        ''' progress.
+        ''' One instance shared by every provider, returned only to a nested read on the thread
+        ''' that is fetching the catalogue.
         ''' </summary>
         Private Shared _EmptyTagsCatalog As New SerializableDictionary(Of String, List(Of String))
 
@@ -62,6 +62,7 @@ Namespace Client
         Friend UpdateTagsCatalog As Boolean
 
         Private _RetrievingTagsCatalog As Boolean
+        Private ReadOnly _TagsCatalogLock As New Object
 
         ''' <summary>
         ''' Loads the tag catalogue from the distributed cache on first use and keeps it until the
@@ -71,23 +72,32 @@ Namespace Client
         Friend ReadOnly Property TagsCatalog As SerializableDictionary(Of String, List(Of String))
             Get
                 If Me._TagsCatalog Is Nothing Then
-                    ' While the catalogue is being fetched or first inserted, a nested read of
-                    ' TagsCatalog gets the shared empty catalogue instead of starting a second
-                    ' fetch and recursing.
-                    If Me._RetrievingTagsCatalog Then
-                        Return _EmptyTagsCatalog
-                    End If
-                    
-                    Me._RetrievingTagsCatalog = True
-                    Me._TagsCatalog = CType(DistributedCachingProviderBase.Instance().GetItem(DistributedCachingProviderBase.Settings.CloudSettings.TagsCatalogKey), SerializableDictionary(Of String, List(Of String)))
-                    If Me._TagsCatalog Is Nothing Then
-                        Me._TagsCatalog = New SerializableDictionary(Of String, List(Of String))
-                        ' Stored with no expiry and high priority. The removal callback drops the
-                        ' local copy, so the next read loads the catalogue again.
-                        DistributedCachingProviderBase.Instance().Insert(DistributedCachingProviderBase.Settings.CloudSettings.TagsCatalogKey, _
-                                                                         Me._TagsCatalog, Nothing, Cache.NoAbsoluteExpiration, Cache.NoSlidingExpiration, CacheItemPriority.High, AddressOf CatalogRemovedHandler, False)
-                    End If
-                    Me._RetrievingTagsCatalog = False
+                    ' Another thread waits here while one thread fetches the catalogue.
+                    SyncLock Me._TagsCatalogLock
+                        ' While the catalogue is being fetched or first inserted, a nested read of
+                        ' TagsCatalog on that thread gets the shared empty catalogue instead of
+                        ' starting a second fetch and recursing.
+                        If Me._RetrievingTagsCatalog Then
+                            Return _EmptyTagsCatalog
+                        End If
+
+                        If Me._TagsCatalog Is Nothing Then
+                            Me._RetrievingTagsCatalog = True
+                            Try
+                                Me._TagsCatalog = CType(DistributedCachingProviderBase.Instance().GetItem(DistributedCachingProviderBase.Settings.CloudSettings.TagsCatalogKey), SerializableDictionary(Of String, List(Of String)))
+                                If Me._TagsCatalog Is Nothing Then
+                                    Me._TagsCatalog = New SerializableDictionary(Of String, List(Of String))
+                                    ' Stored with no expiry and high priority. The removal callback drops the
+                                    ' local copy, so the next read loads the catalogue again.
+                                    DistributedCachingProviderBase.Instance().Insert(DistributedCachingProviderBase.Settings.CloudSettings.TagsCatalogKey, _
+                                                                                     Me._TagsCatalog, Nothing, Cache.NoAbsoluteExpiration, Cache.NoSlidingExpiration, CacheItemPriority.High, AddressOf CatalogRemovedHandler, False)
+                                End If
+                            Finally
+                                ' Cleared even when the fetch or the insert throws.
+                                Me._RetrievingTagsCatalog = False
+                            End Try
+                        End If
+                    End SyncLock
                 End If
 
                 Return Me._TagsCatalog
@@ -125,16 +135,18 @@ Namespace Client
         ''' </summary>
         Protected Function GetItemVersion(ByVal key As String) As Object
             Dim aVersion As Object = Nothing
-            Me._ItemVersions.TryGetValue(key, aVersion)
+            SyncLock Me._ItemVersions
+                Me._ItemVersions.TryGetValue(key, aVersion)
+            End SyncLock
             Return aVersion
         End Function
 
         Friend Sub RemoveItemVersion(ByVal key As String)
-            If _ItemVersions.ContainsKey(key) Then
-                SyncLock Me._ItemVersions
+            SyncLock Me._ItemVersions
+                If _ItemVersions.ContainsKey(key) Then
                     Me._ItemVersions.Remove(key)
-                End SyncLock
-            End If
+                End If
+            End SyncLock
 
         End Sub
 
@@ -152,9 +164,11 @@ Namespace Client
         ''' </summary>
         Public ReadOnly Property LastErrors As List(Of KeyValuePair(Of String, String))
             Get
-                Dim newLastErrors As New List(Of KeyValuePair(Of String, String))(Me._LastErrors)
-                Me._LastErrors.Clear()
-                Return newLastErrors
+                SyncLock Me._LastErrors
+                    Dim newLastErrors As New List(Of KeyValuePair(Of String, String))(Me._LastErrors)
+                    Me._LastErrors.Clear()
+                    Return newLastErrors
+                End SyncLock
             End Get
         End Property
 
@@ -184,7 +198,9 @@ Namespace Client
         End Property
 
         Public Sub AddError(ByVal statusAndMessage As KeyValuePair(Of String, String))
-            Me._LastErrors.Add(statusAndMessage)
+            SyncLock Me._LastErrors
+                Me._LastErrors.Add(statusAndMessage)
+            End SyncLock
         End Sub
 
         ''' <summary>

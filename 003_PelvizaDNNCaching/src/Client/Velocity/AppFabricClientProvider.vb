@@ -394,10 +394,15 @@ Namespace Client.Velocity
                 End If
             Else
                 ' Get runs here in PessimisticGet mode, so an existing item is locked through
-                ' GetAndLock and nothing is written. Only a missing item is added. Add refuses a
-                ' key that another client created in the meantime (code 6).
+                ' GetAndLock, nothing is written, and the lock is released again. Only a missing
+                ' item is added. Add refuses a key that another client created in the meantime
+                ' (code 6).
                 If Me.Get(objCacheJob.Job) Is Nothing Then
                     result = Me.PutNoConcurrency(objCacheJob, timeOut, True)
+                ElseIf objCacheJob.Job.Strategy.RegionName = "" Then
+                    AppFabricCache.Unlock(objCacheJob.Job.FormattedKey, GetItemVersion(objCacheJob.Job.FormattedKey))
+                Else
+                    AppFabricCache.Unlock(objCacheJob.Job.FormattedKey, GetItemVersion(objCacheJob.Job.FormattedKey), objCacheJob.Job.Strategy.RegionName)
                 End If
             End If
 

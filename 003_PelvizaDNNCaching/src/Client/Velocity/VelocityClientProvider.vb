@@ -78,8 +78,8 @@ Namespace Client.Velocity
         ''' The outer test skips the lock once the cache exists. The inner test stops a thread that
         ''' waited on the lock from building the cache a second time. On a DataCacheException the
         ''' provider is disabled for a while, the error is classified against DefaultJob because no
-        ''' job is in hand, and Nothing is returned. Other exceptions, such as the missing-host
-        ''' ApplicationException, propagate.
+        ''' job is in hand, and the exception is thrown again, so the caller handles it as its own
+        ''' failure. Other exceptions, such as the missing-host ApplicationException, propagate.
         ''' </summary>
         Public ReadOnly Property VelocityCache() As DataCache
             Get
@@ -115,6 +115,7 @@ Namespace Client.Velocity
                             Catch errDC As DataCacheException
                                 DisableTemporary()
                                 ProcessDataCacheException(errDC, DistributedCachingProviderBase.Settings.CloudSettings.DefaultJob)
+                                Throw
                             End Try
                         End If
                     End SyncLock
@@ -416,6 +417,11 @@ Namespace Client.Velocity
                     ' Add rather than Put, so if another client inserted the key after the check
                     ' above, the server rejects this add instead of being overwritten.
                     objVersion = PutNoConcurrency(objCacheJob, timeOut, True)
+                ElseIf objCacheJob.Job.Strategy.RegionName = "" Then
+                    ' The check locked the existing item, which is released as nothing is written.
+                    VelocityCache.Unlock(objCacheJob.Job.Key, GetItemVersion(objCacheJob.Job.Key))
+                Else
+                    VelocityCache.Unlock(objCacheJob.Job.Key, GetItemVersion(objCacheJob.Job.Key), objCacheJob.Job.Strategy.RegionName)
                 End If
             End If
             Return objVersion
