@@ -11,14 +11,11 @@ Public Class EncryptionHelper
     ''' </summary>
     Public Shared Function EncryptString(ByVal str As String) As String
 
-        Dim _str As String = ""
         Dim security As New PortalSecurity
         ' The key is the machineKey DecryptionKey, so text decrypts only where that setting
         ' matches; changing it leaves earlier encrypted text unreadable.
-        Dim providers = CType(WebConfigurationManager.GetSection("system.web/machineKey"), MachineKeySection)
-        _str = security.Encrypt(providers.DecryptionKey, str)
-
-        Return _str
+        Dim machineKey = CType(WebConfigurationManager.GetSection("system.web/machineKey"), MachineKeySection)
+        Return security.Encrypt(machineKey.DecryptionKey, str)
 
     End Function
 
@@ -27,13 +24,10 @@ Public Class EncryptionHelper
     ''' </summary>
     Public Shared Function DecryptString(ByVal str As String) As String
 
-        Dim _str As String = ""
         Dim security As New PortalSecurity
         ' This must read the same key that EncryptString used.
-        Dim providers = CType(WebConfigurationManager.GetSection("system.web/machineKey"), MachineKeySection)
-        _str = security.Decrypt(providers.DecryptionKey, str)
-
-        Return _str
+        Dim machineKey = CType(WebConfigurationManager.GetSection("system.web/machineKey"), MachineKeySection)
+        Return security.Decrypt(machineKey.DecryptionKey, str)
 
     End Function
 

@@ -117,21 +117,20 @@ Public Structure CachePutJob
         ' A sliding expiration wins over an absolute one. An absolute expiration becomes the
         ' time left until it, and an expiration already past becomes zero. With neither set,
         ' NoSlidingExpiration, which is TimeSpan.Zero, goes to the job unchanged.
-        Dim relaExpiration As TimeSpan = Cache.NoSlidingExpiration
+        Dim relativeExpiration As TimeSpan = Cache.NoSlidingExpiration
         If Value.SlidingExpriration <> Cache.NoSlidingExpiration Then
-            relaExpiration = Value.SlidingExpriration
+            relativeExpiration = Value.SlidingExpriration
         ElseIf Value.AbsoluteExpiration <> Cache.NoAbsoluteExpiration Then
             If Value.AbsoluteExpiration > Now Then
-                relaExpiration = Value.AbsoluteExpiration.Subtract(Now)
+                relativeExpiration = Value.AbsoluteExpiration.Subtract(Now)
             Else
-                relaExpiration = TimeSpan.Zero
+                relativeExpiration = TimeSpan.Zero
             End If
 
         End If
         ' The strategy's time-out mode is then applied. For example, an absolute expiry 10
         ' minutes away with MultiplicativeConstant 5 gives 50 minutes.
-        relaExpiration = Job.GetTimeOut(relaExpiration)
-        Return relaExpiration
+        Return Job.GetTimeOut(relativeExpiration)
     End Function
 
 End Structure
@@ -199,9 +198,9 @@ Public Structure CacheJob
             Case TimeOutMode.Unchanged
                 Return initialTimeOut
             Case TimeOutMode.Constant
-                Return TimeSpan.FromSeconds(CDbl(Strategy.TimeOutConstant))
+                Return TimeSpan.FromSeconds(Strategy.TimeOutConstant)
             Case TimeOutMode.AdditiveConstant
-                Return initialTimeOut + TimeSpan.FromSeconds(CDbl(Strategy.TimeOutConstant))
+                Return initialTimeOut + TimeSpan.FromSeconds(Strategy.TimeOutConstant)
             Case TimeOutMode.MultiplicativeConstant
                 ' Under VB's default integer overflow checking, a large product throws
                 ' OverflowException. The sum in the additive case throws likewise.

@@ -631,8 +631,7 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
     ''' objGroup.Enabled.
     ''' </summary>
     Public Function GetGroupJob(ByVal objGroup As CacheGroupInfo) As CacheJob
-        Dim result As New CacheJob(StrategyType.Group, objGroup, "")
-        Return result
+        Return New CacheJob(StrategyType.Group, objGroup, "")
     End Function
 
     ''' <summary>
@@ -785,8 +784,7 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
     ''' </summary>
     Public Function GetDependencyJob(ByVal objJob As CacheJob) As CacheJob
         Dim depKey As String = GetDepKeyFromKey(objJob.Key)
-        Dim result As New CacheJob(depKey, Me.DependencyKeysJob)
-        Return result
+        Return New CacheJob(depKey, Me.DependencyKeysJob)
     End Function
 
     ''' <summary>
@@ -794,8 +792,7 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
     ''' </summary>
     Public Function GetDependencyPutJob(ByVal objJob As CacheJob) As CachePutJob
         Dim depKey As String = GetDepKeyFromKey(objJob.Key)
-        Dim result As New CachePutJob(depKey, Me.DependencyKeysPutJob)
-        Return result
+        Return New CachePutJob(depKey, Me.DependencyKeysPutJob)
     End Function
 
     ''' <summary>
@@ -807,15 +804,13 @@ Public Property GlobalInsertTaskQueueInfo As TaskQueueInfo
     End Function
 
     Public Function GetPutJob(ByVal keyJob As CacheJob, ByVal value As WrappedCacheObject) As CachePutJob
-        Dim result As New CachePutJob(keyJob, value)
-        Return result
+        Return New CachePutJob(keyJob, value)
     End Function
 
     Public Function GetBundleJob(ByVal objJob As CacheJob) As CacheJob
         ' The bundle key is BundlePrefix followed by the strategy's tags, so jobs whose
         ' strategies have equal tags share one bundle key.
-        Dim result As New CacheJob(Me._BundlePrefix & objJob.Strategy.GetTags, Me.BundleJob)
-        Return result
+        Return New CacheJob(Me._BundlePrefix & objJob.Strategy.GetTags, Me.BundleJob)
     End Function
 
 

@@ -201,11 +201,11 @@ Public Class DistributedCachingProviderBase
             Else
                 If objJob.Strategy.GetTags <> "" Then
                     For Each objPair As KeyValuePair(Of String, WrappedCacheObject) In objProvider.MultipleGet(objJob)
-                        Dim partnerKey As String = GetSourceKey(objPair.Key)
-                        If partnerKey = key Then
+                        Dim sourceKey As String = GetSourceKey(objPair.Key)
+                        If sourceKey = key Then
                             wrapped = objPair.Value
-                        ElseIf partnerKey IsNot Nothing Then
-                            Me.InsertFromCluster(objProvider, Settings.CloudSettings.GetKeyJob(partnerKey), partnerKey, objPair.Value)
+                        ElseIf sourceKey IsNot Nothing Then
+                            Me.InsertFromCluster(objProvider, Settings.CloudSettings.GetKeyJob(sourceKey), sourceKey, objPair.Value)
                         End If
                     Next
                 End If

@@ -287,8 +287,7 @@ Namespace Client
         ''' A value that is not a WrappedCacheObject makes the CType throw InvalidCastException.
         ''' </summary>
         Protected Function ConvertObjectToWrappedPair(ByVal source As KeyValuePair(Of String, Object)) As KeyValuePair(Of String, WrappedCacheObject)
-            Dim returnValue As New KeyValuePair(Of String, WrappedCacheObject)(source.Key, CType(source.Value, WrappedCacheObject))
-            Return returnValue
+            Return New KeyValuePair(Of String, WrappedCacheObject)(source.Key, CType(source.Value, WrappedCacheObject))
         End Function
 
         ''' <summary>
@@ -683,8 +682,7 @@ Namespace Client
                 ' Reading the status creates the cluster's provider if needed. It throws when
                 ' ProviderName is not an enabled provider.
                 Dim status As String = Me.ClientProvider.CurrentStatus.ToString()
-                Dim returnValue As String = Localization.GetString(status, NukeHelper.GetModuleSharedResourceFile(DistributedCachingBusinessController.ModuleDefId))
-                Return returnValue
+                Return Localization.GetString(status, NukeHelper.GetModuleSharedResourceFile(DistributedCachingBusinessController.ModuleDefId))
             End Get
             
         End Property

@@ -62,11 +62,11 @@ Namespace Client.Memcached
 
                     ' Only the first resolved address of each host is used, and a host resolving
                     ' to no address is left out of the server list.
-                    Dim adr() As IPAddress
-                    For Each objhost As CachingPortBasedHostInfo In SpecificClusterSettings.Hosts
-						adr = Dns.GetHostAddresses(objhost.Name)
-						If adr.Length > 0 Then
-							config.Servers.Add(New IPEndPoint(adr(0), objhost.CachePort))
+                    Dim addresses() As IPAddress
+                    For Each objHost As CachingPortBasedHostInfo In SpecificClusterSettings.Hosts
+						addresses = Dns.GetHostAddresses(objHost.Name)
+						If addresses.Length > 0 Then
+							config.Servers.Add(New IPEndPoint(addresses(0), objHost.CachePort))
 						End If
 					Next
 
@@ -107,14 +107,13 @@ Namespace Client.Memcached
             If objCacheJob.Strategy.ConcurrencyMode = ConcurrencyMode.NoConcurrency Then
                 dicCacheObjects = MemcachedClient.Get(arrKeys)
             Else
-                Dim dicversions As IDictionary(Of String, ULong) = Nothing
-                dicCacheObjects = MemcachedClient.Get(arrKeys, dicversions)
-                For Each kvp As KeyValuePair(Of String, ULong) In dicversions
+                Dim dicVersions As IDictionary(Of String, ULong) = Nothing
+                dicCacheObjects = MemcachedClient.Get(arrKeys, dicVersions)
+                For Each kvp As KeyValuePair(Of String, ULong) In dicVersions
                     SetItemVersion(kvp.Key, kvp.Value)
                 Next
             End If
-            Dim objResult As New ConvertedEnumerable(Of KeyValuePair(Of String, Object), KeyValuePair(Of String, WrappedCacheObject))(dicCacheObjects, AddressOf ConvertObjectToWrappedPair)
-            Return objResult
+            Return New ConvertedEnumerable(Of KeyValuePair(Of String, Object), KeyValuePair(Of String, WrappedCacheObject))(dicCacheObjects, AddressOf ConvertObjectToWrappedPair)
         End Function
 
         Public Overrides Function Put(objCacheJob As CachePutJob) As Boolean

@@ -284,7 +284,6 @@ Namespace Client.Velocity
             If Not objCacheJob.Value Is Nothing _
                 AndAlso objCacheJob.Value.GetType Is GetType(WrappedCacheObject) Then
                 Try
-                    Dim strdata As WrappedCacheObject = objCacheJob.Value
                     If objCacheJob.Job.Strategy.RegionName = "" Then
                         AppFabricCache.ResetObjectTimeout(objCacheJob.Job.FormattedKey, objCacheJob.GetTimeOut)
                     Else
@@ -433,15 +432,15 @@ Namespace Client.Velocity
                     Try
                         oldVersion = oValue
                         'We check if the object is still in cached
-                        Dim result2 As Object
+                        Dim newerValue As Object
                         If objCacheJob.Job.Strategy.RegionName = "" Then
-                            result2 = AppFabricCache.GetIfNewer(objCacheJob.Job.FormattedKey, oldVersion)
+                            newerValue = AppFabricCache.GetIfNewer(objCacheJob.Job.FormattedKey, oldVersion)
                         Else
-                            result2 = AppFabricCache.GetIfNewer(objCacheJob.Job.FormattedKey, oldVersion, objCacheJob.Job.Strategy.RegionName)
+                            newerValue = AppFabricCache.GetIfNewer(objCacheJob.Job.FormattedKey, oldVersion, objCacheJob.Job.Strategy.RegionName)
                         End If
 
                         'If not there or time elapsed, we put the object in cache
-                        If result2 Is Nothing Then
+                        If newerValue Is Nothing Then
                             If timeOut <> Cache.NoSlidingExpiration Then
                                 If objCacheJob.Job.Strategy.RegionName = "" Then
                                     If objCacheJob.Job.Strategy.PutTags <> "" Then
@@ -631,12 +630,11 @@ Namespace Client.Velocity
             objJob As CacheJob, clientCallBack As DataCacheNotificationCallback) As Boolean
             ' Callbacks fire on RemoveItem for the whole cache or for one region. On a handled
             ' error the function falls through and returns False, the default Boolean.
-            Dim noticeId As DataCacheNotificationDescriptor = Nothing
             Try
                 If objJob.Strategy.RegionName = "" Then
-                    noticeId = AppFabricCache.AddCacheLevelCallback(DataCacheOperations.RemoveItem, clientCallBack)
+                    AppFabricCache.AddCacheLevelCallback(DataCacheOperations.RemoveItem, clientCallBack)
                 Else
-                    noticeId = AppFabricCache.AddRegionLevelCallback(objJob.Strategy.RegionName, DataCacheOperations.RemoveItem, clientCallBack)
+                    AppFabricCache.AddRegionLevelCallback(objJob.Strategy.RegionName, DataCacheOperations.RemoveItem, clientCallBack)
                 End If
                 Return True
             Catch dcex As DataCacheException

@@ -37,18 +37,18 @@ Namespace Client.Velocity
             Get
                 If _CacheFactory Is Nothing Then
                     If ClusterSettings.Hosts.Count > 0 Then
-                        Dim cacheservers As New List(Of DataCacheServerEndpoint)(ClusterSettings.Hosts.Count)
+                        Dim cacheServers As New List(Of DataCacheServerEndpoint)(ClusterSettings.Hosts.Count)
 
 
-                        For Each invalue As VelocityHostInfo In ClusterSettings.Hosts
+                        For Each objHost As VelocityHostInfo In ClusterSettings.Hosts
                             ' Each configured host becomes one server endpoint built from its
                             ' Name, CachePort and CacheHostName.
-                            Dim cacheServer As New Microsoft.Data.Caching.DataCacheServerEndpoint(invalue.Name, invalue.CachePort, invalue.CacheHostName)
-                            cacheservers.Add(cacheServer)
+                            Dim cacheServer As New Microsoft.Data.Caching.DataCacheServerEndpoint(objHost.Name, objHost.CachePort, objHost.CacheHostName)
+                            cacheServers.Add(cacheServer)
                         Next
 
                         If DistributedCachingProviderBase.Settings.LoggingSettings.EnableStatsCollector Then
-                            Dim stepProp As New KeyValuePair(Of String, String)(CacheStepProperty.NbEndPoints, cacheservers.Count.ToString)
+                            Dim stepProp As New KeyValuePair(Of String, String)(CacheStepProperty.NbEndPoints, cacheServers.Count.ToString)
                             DistributedCachingBusinessController.LogCachingOperation(CacheTimings.[Shared], "Config prepared", _
                                                 WorkingPhase.InProgress, False, "", True, stepProp)
                         End If
@@ -58,7 +58,7 @@ Namespace Client.Velocity
                         ' 15000, and a 2.5 s interval gives 2 because halves round to even. Both
                         ' settings must have a value, or .Value throws. A timeout above
                         ' Int32.MaxValue milliseconds, about 24.8 days, throws OverflowException.
-                        _CacheFactory = New DataCacheFactory(cacheservers.ToArray, True, False, DataCacheLocalCacheSyncPolicy.TimeoutBased, _
+                        _CacheFactory = New DataCacheFactory(cacheServers.ToArray, True, False, DataCacheLocalCacheSyncPolicy.TimeoutBased, _
                             Convert.ToInt32(SpecificClusterSettings.ClientTimeout.Value.TotalMilliseconds), _
                             Convert.ToInt32(SpecificClusterSettings.PollingInterval.Value.TotalSeconds))
 
@@ -205,9 +205,8 @@ Namespace Client.Velocity
 
                 Dim objResults As IEnumerable(Of KeyValuePair(Of String, Object)) = VelocityCache.GetObjectsByAnyTag(GetGetTags(objCacheJob), objCacheJob.Strategy.RegionName)
 
-                Dim returnValue As IEnumerable(Of KeyValuePair(Of String, WrappedCacheObject)) = New ConvertedEnumerable(Of KeyValuePair(Of String, Object), _
+                Return New ConvertedEnumerable(Of KeyValuePair(Of String, Object), _
                                                 KeyValuePair(Of String, WrappedCacheObject))(objResults, AddressOf ConvertObjectToWrappedPair)
-                Return returnValue
             Catch errDC As DataCacheException
                 ProcessDataCacheException(errDC, objCacheJob)
             End Try
@@ -293,7 +292,6 @@ Namespace Client.Velocity
             ' reset; subclasses and Nothing are skipped.
             If objCacheJob.Value IsNot Nothing AndAlso objCacheJob.Value.GetType() Is GetType(WrappedCacheObject) Then
                 Try
-                    Dim objCacheObject As WrappedCacheObject = objCacheJob.Value
                     If objCacheJob.Job.Strategy.RegionName = "" Then
                         VelocityCache.ResetObjectTimeout(objCacheJob.Job.Key, objCacheJob.GetTimeOut())
                     Else
@@ -659,13 +657,12 @@ Namespace Client.Velocity
         ''' Returns True when registration succeeded and False after a DataCacheException.
         ''' </summary>
         Private Function InternalAddCallBack(objJob As CacheJob, clientCallBack As DataCacheNotificationCallback) As Boolean
-            Dim objNotificationDescriptor As DataCacheNotificationDescriptor = Nothing
             Try
                 If objJob.Strategy.RegionName = "" Then
-                    objNotificationDescriptor = VelocityCache.AddItemLevelCallback(objJob.Key, _
+                    VelocityCache.AddItemLevelCallback(objJob.Key, _
                                                                                    DataCacheOperation.RemoveItem, clientCallBack)
                 Else
-                    objNotificationDescriptor = VelocityCache.AddItemLevelCallback(objJob.Key, _
+                    VelocityCache.AddItemLevelCallback(objJob.Key, _
                                                                                    DataCacheOperation.RemoveItem, clientCallBack, objJob.Strategy.RegionName)
                 End If
                 Return True
