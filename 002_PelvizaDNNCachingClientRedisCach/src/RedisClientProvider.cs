@@ -141,23 +141,19 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
 
         private WrappedDistributedCacheObject Deserialize(string strResult)
         {
-            WrappedDistributedCacheObject item;
             using (var stream = strResult.ToStream())
             {
-                item = (WrappedDistributedCacheObject)_Serializer.Deserialize(stream);
+                return (WrappedDistributedCacheObject)_Serializer.Deserialize(stream);
             }
-            return item;
         }
 
         private string Serialize(WrappedDistributedCacheObject value)
         {
-            string strResult;
             using (var stream = new MemoryStream())
             {
                 _Serializer.Serialize(stream, value);
-                strResult = stream.FromUtf8();
+                return stream.FromUtf8();
             }
-            return strResult;
         }
         #region Implementation of  Client Provider
 
@@ -169,7 +165,7 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
             try
             {
                 var database = GetDatabase();
-                strItem = (string)database.StringGet(objCacheJob.FormattedKey, 0);
+                strItem = (string)database.StringGet(objCacheJob.FormattedKey, CommandFlags.None);
                 if (!strItem.IsNullOrEmpty())
                 {
                     return Deserialize(strItem);
@@ -191,9 +187,9 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
                 {
                     throw exc;
                 }
-                catch (Exception sex)
+                catch (Exception thrown)
                 {
-                    ProcessException(sex, "Redis Exception", true);
+                    ProcessException(thrown, "Redis Exception", true);
                 }
             }
             return null;
@@ -211,7 +207,7 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
                 var keys = lstKeysFromTags.Select<string, RedisKey>(strKey => strKey).ToList();
 
                 var database = GetDatabase();
-                RedisValue[] values = database.StringGet(keys.ToArray(), 0);
+                RedisValue[] values = database.StringGet(keys.ToArray(), CommandFlags.None);
 
                 var result = new Dictionary<string, WrappedCacheObject>(values.Length);
                 for (int i = 0; i < keys.Count; i++)
@@ -233,9 +229,9 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
                 {
                     throw exc;
                 }
-                catch (Exception sex)
+                catch (Exception thrown)
                 {
-                    ProcessException(sex, "Redis Exception", true);
+                    ProcessException(thrown, "Redis Exception", true);
                 }
             }
             return new Dictionary<string, WrappedCacheObject>();
@@ -254,8 +250,7 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
                 var database = GetDatabase();
                 string strValue = Serialize((WrappedDistributedCacheObject)objCacheJob.Value);
                 var timeout = objCacheJob.GetTimeOut();
-                var result = timeout == TimeSpan.Zero ? database.StringSet(objCacheJob.Job.FormattedKey, strValue) : database.StringSet(objCacheJob.Job.FormattedKey, strValue, timeout);
-                return result;
+                return timeout == TimeSpan.Zero ? database.StringSet(objCacheJob.Job.FormattedKey, strValue) : database.StringSet(objCacheJob.Job.FormattedKey, strValue, timeout);
             }
             catch (Exception ex)
             {
@@ -265,9 +260,9 @@ namespace Pelviza.DNN.Caching.Client.RedisCachingProvider
                 {
                     throw exc;
                 }
-                catch (Exception sex)
+                catch (Exception thrown)
                 {
-                    ProcessException(sex, "Redis Exception", true);
+                    ProcessException(thrown, "Redis Exception", true);
                 }
             }
             return false;
