@@ -4,7 +4,7 @@ Imports DotNetNuke.Services.Cache
 Imports Pelviza.ComponentModel
 Imports Pelviza.DNN.Services.Filtering
 
-''' <summary>Issue 4: the DNN providers, local caching, settings and strategies.</summary>
+''' <summary>The DNN providers, local caching, settings and strategies.</summary>
 Public Class CachingCoreTests
 
     Private Shared Sub LocalOnly(Optional globalDependency As Boolean = False)

@@ -4,7 +4,7 @@ Imports System.Threading
 Imports Pelviza.Collections
 Imports Pelviza.DNN.UI.WebControls
 
-''' <summary>Issue 5: distribution and synchronization through Memcached, Velocity and AppFabric.</summary>
+''' <summary>Distribution and synchronization through Memcached, Velocity and AppFabric.</summary>
 Public Class DistributionTests
 
     Private Shared Function Strategy(s As DistributedCachingProviderSettings, k As String, st As CacheStrategy) As String

@@ -3,7 +3,7 @@ Imports DotNetNuke.Services.Cache
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>Settings built and applied as an administrator would, and the other servers' views of a cluster.</summary>
-Public Module H
+Public Module TestHelpers
 
     Public ReadOnly Dnn As CachingProvider = New DistributedCachingProvider5
     Private Const Ns As String = "Pelviza.DNN.Caching.Client."
